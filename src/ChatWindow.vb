@@ -52,6 +52,9 @@ Public Class ChatWindow
     Dim isloading As Boolean = True
     Dim incominglog As New List(Of IrcRawMessageEventArgs)
 #Region "Create Connection"
+    Private Sub ChatWindow_FormClosing(ByVal sender As Object, ByVal e As Wisej.Web.FormClosingEventArgs) Handles Me.FormClosing
+        CloseAllChannels()
+    End Sub
     Private Sub ChatWindow_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim temps As String = ""
         temps = System.Configuration.ConfigurationSettings.AppSettings("ircserver").ToString
@@ -361,6 +364,8 @@ Public Class ChatWindow
             RemoveHandler Channel.ChannelNoticeReceived, AddressOf Channel_NoticeReceived
             idx = ChanList.IndexOf(Channel)
             ChanList.Remove(Channel)
+            Me.Controls.Remove(ChanLbls(idx))
+            ChanLbls.RemoveAt(idx)
             ' After a removal the view moves to the first remaining channel. If none remain,
             ' CurChan still refers to the closed channel.
             If ChanList.Count > 0 Then
@@ -371,10 +376,24 @@ Public Class ChatWindow
 
 
     End Sub
+    ''' <summary>
+    ''' Each label names its channel and sits at the same index in ChanLbls as the channel in
+    ''' ChanList, in a row under ASChatMain.
+    ''' </summary>
     Private Sub AddNewChanLbl(ByVal ChannelName As String)
+        Dim jlbl As New Wisej.Web.Label
+        jlbl.AutoSize = True
+        jlbl.Text = ChannelName
+        jlbl.Location = New Point(ASChatMain.Left, ASChatMain.Bottom + 6)
+        If ChanLbls.Count > 0 Then
+            jlbl.Left = ChanLbls(ChanLbls.Count - 1).Right + 10
+        End If
+        AddHandler jlbl.Click, AddressOf ChanLbl_Click
+        ChanLbls.Add(jlbl)
+        Me.Controls.Add(jlbl)
     End Sub
     Private Sub ChanLbl_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
- 
+        OpenChannel(GetChannel(sender.Text))
     End Sub
 #End Region
 
@@ -449,7 +468,7 @@ Public Class ChatWindow
         AddMsgtoChannel(CType(sender, ChatChannel), FormatMessage(CType(sender, ChatChannel), e.Source, e.Text))
     End Sub
     Private Sub Channel_NoticeReceived(ByVal sender As System.Object, ByVal e As IrcMessageEventArgs)
- 
+        AddMsgtoChannel(CType(sender, ChatChannel), FormatText(WebUtility.HtmlEncode(e.Text), e.Source.Name, ErrortxtFont, ErrorTxtColor, False))
     End Sub
 #End Region
 
