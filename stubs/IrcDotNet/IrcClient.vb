@@ -109,13 +109,13 @@ Public Class IrcClient
             msg.Command = words(0).ToUpperInvariant()
             words.CopyTo(1, msg.Parameters, 0, words.Count - 1)
             RaiseEvent RawMessageReceived(Me, New IrcRawMessageEventArgs With {.Message = msg})
-            Dispatch(msg, words(words.Count - 1))
+            Dispatch(msg)
         Catch ex As Exception
             RaiseEvent [Error](Me, New IrcErrorEventArgs With {.Error = ex})
         End Try
     End Sub
 
-    Private Sub Dispatch(msg As IrcMessage, lastParameter As String)
+    Private Sub Dispatch(msg As IrcMessage)
         Dim p() As String = msg.Parameters
         Dim user As IrcUser = TryCast(msg.Source, IrcUser)
         Dim target As String = p(0)
@@ -142,7 +142,7 @@ Public Class IrcClient
                 target = p(2)
             Case Else
                 If Integer.TryParse(msg.Command, code) AndAlso code >= 400 AndAlso code < 600 Then
-                    RaiseEvent ProtocolError(Me, New IrcProtocolErrorEventArgs With {.Code = code, .Message = lastParameter})
+                    RaiseEvent ProtocolError(Me, New IrcProtocolErrorEventArgs With {.Code = code, .Message = p.Last(Function(text) text IsNot Nothing)})
                 End If
         End Select
         Dim channel As IrcChannel = Channels.Find(Function(c) String.Equals(c.Name, target, StringComparison.OrdinalIgnoreCase))

@@ -10,7 +10,7 @@ Namespace Web
     End Enum
 
     Public Class FormClosingEventArgs
-        Inherits System.ComponentModel.CancelEventArgs
+        Inherits EventArgs
     End Class
 
     Public Class Form
@@ -19,9 +19,7 @@ Namespace Web
         Public Shadows Event FormClosing As EventHandler(Of FormClosingEventArgs)
 
         Protected Overrides Sub OnFormClosing(e As System.Windows.Forms.FormClosingEventArgs)
-            Dim args As New FormClosingEventArgs
-            RaiseEvent FormClosing(Me, args)
-            e.Cancel = args.Cancel
+            RaiseEvent FormClosing(Me, New FormClosingEventArgs)
             MyBase.OnFormClosing(e)
         End Sub
     End Class
