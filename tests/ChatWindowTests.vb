@@ -47,7 +47,7 @@ Public Class ChatWindowTests
     End Sub
 
     <Fact>
-    Public Sub RankColoursOwnerBeforeOpAndHalfOpBeforeOp()
+    Public Sub RankColoursOwnerRedEvenAsOpHalfOpAndOpBlueOthersBlack()
         Session.Run(Sub(s)
                         s.Register()
                         ' Ranks come from the NAMES prefixes and from MODE; a channel mode without

@@ -106,15 +106,13 @@ Public Class Session
     End Sub
 
     ''' <summary>
-    ''' Ends the connection first and lets the window take its Disconnected event, so that no
-    ''' event of this session reaches the next one.
+    ''' Ends the connection first and lets the window take its last event, Disconnected, or
+    ''' ConnectFailed where nothing listens, so that no event of this session reaches the next one.
     ''' </summary>
     Public Sub Dispose() Implements IDisposable.Dispose
-        If peer IsNot Nothing Then
-            peer.Close()
-            WaitForHtml("You have been disconnected from the server.")
-        End If
+        peer?.Close()
         listener?.Stop()
+        WaitForHtml(If(listener Is Nothing, "Connection to server was unsucessful.", "You have been disconnected from the server."))
         Window.Dispose()
     End Sub
 
