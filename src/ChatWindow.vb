@@ -54,32 +54,33 @@ Public Class ChatWindow
 #Region "Create Connection"
     Private Sub ChatWindow_FormClosing(ByVal sender As Object, ByVal e As Wisej.Web.FormClosingEventArgs) Handles Me.FormClosing
         CloseAllChannels()
+        clientconn.Dispose()
     End Sub
     Private Sub ChatWindow_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim temps As String = ""
-        temps = System.Configuration.ConfigurationSettings.AppSettings("ircserver").ToString
+        temps = System.Configuration.ConfigurationSettings.AppSettings("ircserver")
         If temps = "" Then
             ircserver = "chat1.ustream.tv"
         Else
             ircserver = temps
         End If
 
-        temps = System.Configuration.ConfigurationSettings.AppSettings("port").ToString
+        temps = System.Configuration.ConfigurationSettings.AppSettings("port")
         If temps = "" Then
-            ' An empty port setting falls back to 6667. A non-numeric value makes CInt throw
-            ' before any connection is made.
+            ' An empty or missing port setting falls back to 6667. A non-numeric value makes CInt
+            ' throw before any connection is made.
             port = CInt("6667")
         Else
             port = CInt(temps)
         End If
 
-        temps = System.Configuration.ConfigurationSettings.AppSettings("channel").ToString
+        temps = System.Configuration.ConfigurationSettings.AppSettings("channel")
         If temps = "" Then
             MainChannel = "#the-ed-elberen-show"
         Else
             MainChannel = temps
         End If
-        temps = System.Configuration.ConfigurationSettings.AppSettings("anonprefix").ToString
+        temps = System.Configuration.ConfigurationSettings.AppSettings("anonprefix")
         If temps = "" Then
             anonprefix = "VWG-"
         Else
@@ -433,7 +434,7 @@ Public Class ChatWindow
     End Sub
     Private Sub Channel_UserKicked(ByVal sender As System.Object, ByVal e As IrcChannelUserEventArgs)
         Dim jmsg As HtmlMessage
-        If e.ChannelUser.User.NickName = CType(clientconn.LocalUser, IrcUser).UserName Then
+        If e.ChannelUser.User.NickName = CType(clientconn.LocalUser, IrcUser).NickName Then
             jmsg = FormatText("You have been kicked from the channel. Reason: " & WebUtility.HtmlEncode(e.Comment), "", ErrortxtFont, ErrorTxtColor, False)
             AddMsgtoChannel(CurChan, jmsg)
         Else
@@ -451,13 +452,14 @@ Public Class ChatWindow
         Dim jmsg As HtmlMessage
         If e.NickName = CType(clientconn.LocalUser, IrcUser).NickName Then
             jmsg = FormatText("You have been kicked from the channel. Reason: " & WebUtility.HtmlEncode(Reason), "", ErrortxtFont, ErrorTxtColor, False)
-            AddMsgtoChannel(CurChan, jmsg)
+            AddMsgtoChannel(GetChannel(sender.Name), jmsg)
         Else
             jmsg = FormatText(WebUtility.HtmlEncode(e.NickName) & " has been kicked from the channel. Reason: " & WebUtility.HtmlEncode(Reason), "", ErrortxtFont, ErrorTxtColor, False)
-            AddMsgtoChannel(CurChan, jmsg)
+            AddMsgtoChannel(GetChannel(sender.Name), jmsg)
         End If
 
-        If sender Is CurChan Then
+        ' sender is the IrcChannel that the ban is reported in.
+        If sender Is CurChan.Channel Then
             RemoveUserFromGrid(e.NickName)
         End If
     End Sub
@@ -619,7 +621,7 @@ Public Class ChatWindow
         fixedtext = Regex.Replace(fixedtext, ">", "&gt;")
         ' Chr(1) marks a CTCP message. For "\x01ACTION waves\x01" both markers and the word ACTION
         ' are stripped, leaving " waves". It is then shown in italics after the nick, so it reads
-        ' "alice waves".
+        ' "alice waves". Any other CTCP shows as it came, in the normal style.
         If text.IndexOf(Chr(1)) <> -1 Then
             If text.IndexOf("ACTION") <> -1 Then
                 fixedtext = Regex.Replace(fixedtext, "" & Chr(1) & "ACTION", "")
@@ -629,6 +631,9 @@ Public Class ChatWindow
                 FonttoUse = NormtxtFont
                 ColortoUse = Actiontxtcolor
                 isact = True
+            Else
+                FonttoUse = NormtxtFont
+                ColortoUse = NormTxtColor
             End If
         Else
             ' A name without '#' is a private chat, which has no channel ranks, so the normal
@@ -639,8 +644,11 @@ Public Class ChatWindow
             Else
                 jchautor = Channel.Channel.GetChannelUser(Person)
                 ' Ranks are checked in this order and the first match wins: owner (~ or q), then
-                ' h, then o, then normal.
-                If jchautor.Modes.Contains("~"c) Or jchautor.Modes.Contains("q"c) Then
+                ' h, then o, then normal. A sender outside the member list has no rank.
+                If IsNothing(jchautor) Then
+                    FonttoUse = NormtxtFont
+                    ColortoUse = NormTxtColor
+                ElseIf jchautor.Modes.Contains("~"c) Or jchautor.Modes.Contains("q"c) Then
                     FonttoUse = COtxtFont
                     ColortoUse = COTxtColor
                 ElseIf jchautor.Modes.Contains("h"c) Then

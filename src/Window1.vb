@@ -47,13 +47,14 @@ Public Class Window1
     Private isloading As Boolean = True
     Dim incominglog As New List(Of IrcDotNet.IrcRawMessageEventArgs)
     Private Sub Window1_FormClosing(ByVal sender As Object, ByVal e As Wisej.Web.FormClosingEventArgs) Handles Me.FormClosing
+        clientconn.Dispose()
     End Sub
  
     Private Sub Window1_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim input = ""
-        ' The key must exist in appSettings, or ToString throws out of Load. Only an empty value
-        ' falls back to the default.
-        input = ConfigurationSettings.AppSettings("ircserver").ToString
+        ' A missing key reads as Nothing, which equals "", so it falls back to the default as an
+        ' empty value does.
+        input = ConfigurationSettings.AppSettings("ircserver")
         If input = "" Then
             ircserver = "chat1.ustream.tv"
         Else
@@ -63,14 +64,14 @@ Public Class Window1
 
         ' port is an Integer, so the string is converted on assignment. A non-numeric value throws
         ' here.
-        input = ConfigurationSettings.AppSettings("port").ToString
+        input = ConfigurationSettings.AppSettings("port")
         If input = "" Then
             port = "6667"
         Else
             port = input
         End If
 
-        input = ConfigurationSettings.AppSettings("channel").ToString
+        input = ConfigurationSettings.AppSettings("channel")
         If input = "" Then
             MainChannel = "#sample-channel"
         Else
@@ -78,7 +79,7 @@ Public Class Window1
         End If
 
 
-        input = ConfigurationSettings.AppSettings("anonprefix").ToString
+        input = ConfigurationSettings.AppSettings("anonprefix")
         If input = "" Then
             anonprefix = "VWG-"
         Else
@@ -120,7 +121,7 @@ Public Class Window1
             messagenum += 1
         End While
         CreateConnection()
-        input = ConfigurationSettings.AppSettings("autologin").ToString
+        input = ConfigurationSettings.AppSettings("autologin")
         If input <> "" Then
             autologin = input
         Else
@@ -435,7 +436,7 @@ Public Class Window1
     End Sub
 
     Private Sub Channel_UserKicked(ByVal sender As Object, ByVal e As IrcDotNet.IrcChannelUserEventArgs)
-        If e.ChannelUser.User.NickName = clientconn.LocalUser.UserName Then
+        If e.ChannelUser.User.NickName = clientconn.LocalUser.NickName Then
             AddMsgtoChannel(CurChan, FormatText("You have been kicked from the channel. Reason: " & e.Comment, "", ErrortxtFont, ErrorTxtColor, False))
         Else
             AddMsgtoChannel(CurChan, FormatText(e.ChannelUser.User.NickName & " has been kicked from the channel. Reason: " & e.Comment, "", ErrortxtFont, ErrorTxtColor, False))
@@ -448,11 +449,12 @@ Public Class Window1
     Private Sub Channel_UserBanned(ByVal sender As Object, ByVal e As IrcDotNet.IrcUser, ByVal Reason As String)
 
         If e.NickName = clientconn.LocalUser.NickName Then
-            AddMsgtoChannel(CurChan, FormatText("You have been kicked from the channel. Reason: " & Reason, "", ErrortxtFont, ErrorTxtColor, False))
+            AddMsgtoChannel(GetChannel(sender.Name), FormatText("You have been kicked from the channel. Reason: " & Reason, "", ErrortxtFont, ErrorTxtColor, False))
         Else
-            AddMsgtoChannel(CurChan, FormatText(e.NickName & " has been kicked from the channel. Reason: " & Reason, "", ErrortxtFont, ErrorTxtColor, False))
+            AddMsgtoChannel(GetChannel(sender.Name), FormatText(e.NickName & " has been kicked from the channel. Reason: " & Reason, "", ErrortxtFont, ErrorTxtColor, False))
         End If
-        If sender Is CurChan Then
+        ' sender is the IrcChannel that the ban is reported in.
+        If sender Is CurChan.Channel Then
             RemoveUserFromGrid(e.NickName)
         End If
     End Sub
@@ -629,6 +631,10 @@ Public Class Window1
                 ownerfont = NormtxtFont
                 ownercolor = Actiontxtcolor
                 IsAction = True
+            Else
+                ' Any other CTCP shows as it came, in the normal style.
+                ownerfont = NormtxtFont
+                ownercolor = NormTxtColor
             End If
         Else
 
@@ -640,8 +646,11 @@ Public Class Window1
             Else
                 PersonChanMode = Channel.Channel.GetChannelUser(Person)
                 ' The order of checks sets precedence. A user holding both o and q gets the owner
-                ' colour, and h outranks o.
-                If (((PersonChanMode.Modes.Contains("~"c))) Or (PersonChanMode.Modes.Contains("q"c))) Then
+                ' colour, and h outranks o. A sender outside the member list has no rank.
+                If IsNothing(PersonChanMode) Then
+                    ownerfont = NormtxtFont
+                    ownercolor = NormTxtColor
+                ElseIf (((PersonChanMode.Modes.Contains("~"c))) Or (PersonChanMode.Modes.Contains("q"c))) Then
                     ownerfont = COtxtFont
                     ownercolor = COTxtColor
                 ElseIf (PersonChanMode.Modes.Contains("h"c)) Then

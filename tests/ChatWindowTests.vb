@@ -53,26 +53,31 @@ Public Class ChatWindowTests
                         ' Ranks come from the NAMES prefixes and from MODE; a channel mode without
                         ' a nick and a renamed op change nothing else.
                         s.Send(":irc.test MODE #test +oo owner half", ":irc.test MODE #test +m", ":op!u@h NICK op2")
-                        For Each nick As String In {"owner", "half", "op2", "plain"}
+                        ' outsider is no member: the channel takes messages from outside.
+                        For Each nick As String In {"owner", "half", "op2", "plain", "outsider"}
                             s.Send(":" & nick & "!u@h PRIVMSG #test :hi")
                         Next
-                        s.WaitForHtml("plain:")
+                        s.WaitForHtml("outsider:")
                         Assert.Equal("Red", ColorOf(s, "owner"))
                         Assert.Equal("Blue", ColorOf(s, "half"))
                         Assert.Equal("Blue", ColorOf(s, "op2"))
                         Assert.Equal("Black", ColorOf(s, "plain"))
+                        Assert.Equal("Black", ColorOf(s, "outsider"))
                         Assert.DoesNotContain("unsucessful", s.Html)
                     End Sub)
     End Sub
 
     <Fact>
-    Public Sub ActionShowsInItalicPurpleWithoutColon()
+    Public Sub ActionShowsInItalicPurpleWithoutColonAndOtherCtcpAsAMessage()
         Session.Run(Sub(s)
                         s.Register()
                         s.Send(":plain!u@h PRIVMSG #test :" & Chr(1) & "ACTION waves" & Chr(1))
                         s.WaitForHtml("<i> plain waves</i>")
                         Assert.Matches("color='Purple'><b>[^<]*</b><i> plain waves</i>", s.Html)
                         Assert.DoesNotContain("plain:", s.Html)
+                        s.Send(":plain!u@h PRIVMSG #test :" & Chr(1) & "VERSION" & Chr(1))
+                        s.WaitForHtml("<b>plain:  </b>" & Chr(1) & "VERSION" & Chr(1))
+                        Assert.Equal("Black", ColorOf(s, "plain"))
                     End Sub)
     End Sub
 
@@ -168,6 +173,7 @@ Public Class ChatWindowTests
                         s.WaitForLine("PART #test")
                         s.WaitForLine("PART #fourth")
                         Assert.False(s.Received("PART #second"))
+                        s.WaitFor(Function() s.Received(Nothing), "the client to close the connection")
                     End Sub)
     End Sub
 

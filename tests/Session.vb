@@ -28,13 +28,13 @@ Public Class Session
         Try
             peer = listener.EndAcceptTcpClient(result)
             Dim reader As New StreamReader(peer.GetStream())
+            Dim line As String
             Do
-                Dim line As String = reader.ReadLine()
-                If line Is Nothing Then Exit Do
+                line = reader.ReadLine()
                 SyncLock lines
                     lines.Add(line)
                 End SyncLock
-            Loop
+            Loop Until line Is Nothing
         Catch ex As Exception
             ' The test closed the connection.
         End Try
@@ -52,6 +52,9 @@ Public Class Session
         End Get
     End Property
 
+    ''' <summary>
+    ''' Received(Nothing) tells that the client has closed the connection.
+    ''' </summary>
     Public Function Received(line As String) As Boolean
         SyncLock lines
             Return lines.Contains(line)
@@ -108,11 +111,12 @@ Public Class Session
     ''' <summary>
     ''' Ends the connection first and lets the window take its last event, Disconnected, or
     ''' ConnectFailed where nothing listens, so that no event of this session reaches the next one.
+    ''' A closed window has already ended its client.
     ''' </summary>
     Public Sub Dispose() Implements IDisposable.Dispose
         peer?.Close()
         listener?.Stop()
-        WaitForHtml(If(listener Is Nothing, "Connection to server was unsucessful.", "You have been disconnected from the server."))
+        If Not Window.IsDisposed Then WaitForHtml(If(listener Is Nothing, "Connection to server was unsucessful.", "You have been disconnected from the server."))
         Window.Dispose()
     End Sub
 

@@ -6,6 +6,8 @@
 ''' events, raised through the SynchronizationContext that was current when Connect was called.
 ''' </summary>
 Public Class IrcClient
+    Implements IDisposable
+
     Public Class IrcMessage
         Public Source As IIrcMessageSource
         Public Command As String
@@ -15,6 +17,8 @@ Public Class IrcClient
         Public Parameters(14) As String
     End Class
 
+    Private tcp As New TcpClient
+    Private disposed As Boolean
     Private writer As StreamWriter
     Private context As SynchronizationContext
     Private registration As IrcUserRegistrationInfo
@@ -41,6 +45,14 @@ Public Class IrcClient
         reading.Start()
     End Sub
 
+    ''' <summary>
+    ''' Closes the connection; the client raises no event after this.
+    ''' </summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        disposed = True
+        tcp.Close()
+    End Sub
+
     Friend Sub SendRawMessage(line As String)
         SyncLock Me
             writer.WriteLine(line)
@@ -53,7 +65,6 @@ Public Class IrcClient
     End Function
 
     Private Sub Run(hostName As String, port As Integer)
-        Dim tcp As New TcpClient
         Try
             tcp.Connect(hostName, port)
         Catch ex As Exception
@@ -80,9 +91,9 @@ Public Class IrcClient
 
     Private Sub Post(action As Action)
         If context Is Nothing Then
-            action()
+            If Not disposed Then action()
         Else
-            context.Post(Sub(state) action(), Nothing)
+            context.Post(Sub(state) If Not disposed Then action(), Nothing)
         End If
     End Sub
 
