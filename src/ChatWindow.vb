@@ -69,7 +69,7 @@ Public Class ChatWindow
         If temps = "" Then
             ' An empty or missing port setting falls back to 6667. A non-numeric value makes CInt
             ' throw before any connection is made.
-            port = CInt("6667")
+            port = 6667
         Else
             port = CInt(temps)
         End If
@@ -98,8 +98,6 @@ Public Class ChatWindow
         ri.RealName = "ChatasaurUser"
         ri.Password = "YOUR_IRC_PASSWORD"
         AddMsgtoChannel(CurChan, FormatText("Ready to connect...", "", ErrortxtFont, ErrorTxtColor, False))
-        caughterror = True
-        temploop = 1
         ' Reads intromessage1, intromessage2 and so on until a key is missing. A missing key makes
         ' AppSettings return Nothing, ToString then throws, and the Catch ends the loop. An empty
         ' value is skipped but does not stop it, so "intromessage1" empty with "intromessage2" set
@@ -218,7 +216,7 @@ Public Class ChatWindow
     End Sub
 
     Private Sub ircClient1_LocalUser_MessageReceived(ByVal sender As Object, ByVal e As IrcMessageEventArgs)
-        Dim jchan As New ChatChannel
+        Dim jchan As ChatChannel
         ' Private messages are filed under the sender's nick. The query channel is created and
         ' brought into view on the first message from that sender.
         jchan = GetChannel(e.Source.Name)
@@ -434,7 +432,7 @@ Public Class ChatWindow
     End Sub
     Private Sub Channel_UserKicked(ByVal sender As System.Object, ByVal e As IrcChannelUserEventArgs)
         Dim jmsg As HtmlMessage
-        If e.ChannelUser.User.NickName = CType(clientconn.LocalUser, IrcUser).NickName Then
+        If e.ChannelUser.User.NickName = clientconn.LocalUser.NickName Then
             jmsg = FormatText("You have been kicked from the channel. Reason: " & WebUtility.HtmlEncode(e.Comment), "", ErrortxtFont, ErrorTxtColor, False)
             AddMsgtoChannel(CurChan, jmsg)
         Else
@@ -450,7 +448,7 @@ Public Class ChatWindow
     End Sub
     Private Sub Channel_UserBanned(ByVal sender As System.Object, ByVal e As IrcUser, ByVal Reason As String)
         Dim jmsg As HtmlMessage
-        If e.NickName = CType(clientconn.LocalUser, IrcUser).NickName Then
+        If e.NickName = clientconn.LocalUser.NickName Then
             jmsg = FormatText("You have been kicked from the channel. Reason: " & WebUtility.HtmlEncode(Reason), "", ErrortxtFont, ErrorTxtColor, False)
             AddMsgtoChannel(GetChannel(sender.Name), jmsg)
         Else
@@ -485,7 +483,7 @@ Public Class ChatWindow
         ChanneltoChange.FormattedMessageLog &= HMsg.formatmsgtxt
         If Not IsNothing(CurChan) Then
             If ChanneltoChange Is CurChan Then
-                ASChatMain.Html = CType(ChanneltoChange.FormattedMessageLog, System.String)
+                ASChatMain.Html = ChanneltoChange.FormattedMessageLog
                 ASChatMain.Refresh()
                 Me.Refresh()
             Else
@@ -541,7 +539,6 @@ Public Class ChatWindow
             formattedtext &= Text
             formattedtext &= "</i>"
             textout.msgtxt &= Nick & Text
-            textout.msgfont = FonttoUse
             textout.msgfont = New Drawing.Font(FonttoUse, FontStyle.Italic)
         Else
             formattedtext &= boldtext
@@ -587,7 +584,6 @@ Public Class ChatWindow
             formattedtext &= AdjText
             formattedtext &= "</i>"
             textout.msgtxt &= Nick & OText
-            textout.msgfont = FonttoUse
             textout.msgfont = New Drawing.Font(FonttoUse, FontStyle.Italic)
         Else
             formattedtext &= boldtext
@@ -608,11 +604,8 @@ Public Class ChatWindow
         Dim ColortoUse As Drawing.Color
         Dim FonttoUse As Drawing.Font
         Dim jchautor As IrcDotNet.IrcChannelUser
-        Dim formattedtext As String = ""
         Dim isact As Boolean
-        Dim tmsg As New HtmlMessage
 
-        fixedtext = text
         Dim redtxt As String = text
 
         ' Angle brackets are escaped for the HTML copy only. redtxt keeps the unescaped text for
@@ -666,8 +659,7 @@ Public Class ChatWindow
         End If
         ' The plain text and the escaped text travel separately so that each log gets the right
         ' form.
-        tmsg = FormatText(redtxt, fixedtext, Person.NickName, FonttoUse, ColortoUse, isact)
-        Return tmsg
+        Return FormatText(redtxt, fixedtext, Person.NickName, FonttoUse, ColortoUse, isact)
     End Function
 
     ''' <summary>
