@@ -104,8 +104,6 @@ Public Class Window1
         ' channel is joined.
         AddMsgtoChannel(CurChan, FormatText("Ready to connect...", "", ErrortxtFont, ErrorTxtColor, False))
 
-        keepgoing = True
-        messagenum = 1
         ' Reads intromessage1, intromessage2 and so on. A missing key makes ToString throw, which
         ' is the only way out of this loop. An empty value is skipped but does not stop it.
         While keepgoing
@@ -248,7 +246,7 @@ Public Class Window1
     End Sub
 
     Private Sub ircClient1_LocalUser_MessageReceived(ByVal sender As Object, ByVal e As IrcDotNet.IrcMessageEventArgs)
-        Dim thischan As New ChatChannel
+        Dim thischan As ChatChannel
         ' Private chats are keyed by the sender's nick. The first message from a nick creates and
         ' shows a query channel with an intro line.
         thischan = GetChannel(e.Source.Name)
@@ -331,24 +329,24 @@ Public Class Window1
     ''' has that name.
     ''' </summary>
     Private Function GetChannel(ByVal channelname As String) As ChatChannel
-        For Each chaan As ChatChannel In ChanList
-            If chaan.ChannelName = channelname Then
-                Return chaan
+        For Each chan As ChatChannel In ChanList
+            If chan.ChannelName = channelname Then
+                Return chan
             End If
         Next
         Return Nothing
     End Function
     Private Function CreateNewQueryChannel(ByVal channelname As String, ByVal intromessage As String, ByVal introtopic As String) As ChatChannel
-        Dim NewChanel As New ChatChannel
+        Dim NewChannel As New ChatChannel
         Dim returnval As HtmlMessage
-        NewChanel.ChannelName = channelname
-        NewChanel.ChannelTopic = introtopic
+        NewChannel.ChannelName = channelname
+        NewChannel.ChannelTopic = introtopic
         returnval = FormatText(intromessage, "", ErrortxtFont, ErrorTxtColor, False)
-        NewChanel.FormattedMessageLog = returnval.formatmsgtxt
-        NewChanel.MessageLog = returnval.msgtxt
-        ChanList.Add(NewChanel)
-        AddNewChanLbl(NewChanel.ChannelName)
-        Return NewChanel
+        NewChannel.FormattedMessageLog = returnval.formatmsgtxt
+        NewChannel.MessageLog = returnval.msgtxt
+        ChanList.Add(NewChannel)
+        AddNewChanLbl(NewChannel.ChannelName)
+        Return NewChannel
     End Function
     ''' <summary>
     ''' Replaces the whole panel with this channel's stored HTML, rather than appending to it.
@@ -377,7 +375,6 @@ Public Class Window1
     ''' the closed channel.
     ''' </summary>
     Private Sub CloseChannel(ByVal Channel As ChatChannel)
-        Dim chanindex As Integer
         If IsNothing(Channel) = False Then
             Channel.RemoveHandlers()
             RemoveHandler Channel.ChannelUserListReceived, AddressOf Channel_UsersListReceived
@@ -388,7 +385,6 @@ Public Class Window1
             RemoveHandler Channel.ChannelUserKicked, AddressOf Channel_UserKicked
             RemoveHandler Channel.ChannelMessageReceived, AddressOf Channel_MessageReceived
             RemoveHandler Channel.ChannelNoticeReceived, AddressOf Channel_NoticeReceived
-            chanindex = ChanList.IndexOf(Channel)
             ChanList.Remove(Channel)
             If ChanList.Count > 0 Then
                 OpenChannel(ChanList(0))
@@ -539,7 +535,6 @@ Public Class Window1
             formattedhtml &= "</i>"
             ReturnMsg.msgtxt &= Nick & Text
 
-            ReturnMsg.msgfont = FonttoUse
             ReturnMsg.msgfont = New Font(FonttoUse, FontStyle.Italic)
         Else
             formattedhtml &= startbolder
@@ -589,7 +584,6 @@ Public Class Window1
             formattedhtml &= AdjText
             formattedhtml &= "</i>"
             ReturnMsg.msgtxt &= Nick & OText
-            ReturnMsg.msgfont = FonttoUse
             ReturnMsg.msgfont = New Font(FonttoUse, FontStyle.Italic)
         Else
             formattedhtml &= startbolder
@@ -605,8 +599,6 @@ Public Class Window1
         Return ReturnMsg
     End Function
     Private Function FormatMessage(ByVal Channel As ChatChannel, ByVal Person As IrcDotNet.IrcUser, ByVal text As String) As HtmlMessage
-        Dim CleanText As String = ""
-        Dim returnmsg As New HtmlMessage
         Dim PersonChanMode As IrcDotNet.IrcChannelUser
         Dim adjtext As String
         Dim ownercolor As Color
@@ -650,13 +642,13 @@ Public Class Window1
                 If IsNothing(PersonChanMode) Then
                     ownerfont = NormtxtFont
                     ownercolor = NormTxtColor
-                ElseIf (((PersonChanMode.Modes.Contains("~"c))) Or (PersonChanMode.Modes.Contains("q"c))) Then
+                ElseIf PersonChanMode.Modes.Contains("~"c) Or PersonChanMode.Modes.Contains("q"c) Then
                     ownerfont = COtxtFont
                     ownercolor = COTxtColor
-                ElseIf (PersonChanMode.Modes.Contains("h"c)) Then
+                ElseIf PersonChanMode.Modes.Contains("h"c) Then
                     ownerfont = HOTxtFont
                     ownercolor = HOTxtColor
-                ElseIf (PersonChanMode.Modes.Contains("o"c)) Then
+                ElseIf PersonChanMode.Modes.Contains("o"c) Then
                     ownerfont = OptxtFont
                     ownercolor = OpTxtColor
                 Else
@@ -666,9 +658,7 @@ Public Class Window1
             End If
             IsAction = False
         End If
-        returnmsg = FormatText(orgtext, adjtext, Person.NickName, ownerfont, ownercolor, IsAction)
-
-        Return returnmsg
+        Return FormatText(orgtext, adjtext, Person.NickName, ownerfont, ownercolor, IsAction)
     End Function
     ''' <summary>
     ''' msgtxt holds the plain line and formatmsgtxt the HTML fragment for the same message.
